@@ -408,7 +408,7 @@ namespace cyraTec
             szTagStart++;
             
             // Special handling for Comments. They have to be ignored completely.
-            if(szTagStart[0]=='!' && szTagStart[1]=='-' && szTagStart[1]=='-')
+            if(szTagStart[0]=='!' && szTagStart[1]=='-' && szTagStart[2]=='-')
             {
                 JumpOver(ref szTagStart,"-->");
                 return;

@@ -6,7 +6,7 @@ namespace cyraTec
     /// This struct represents a pointer to a .NET-String, reflecting an
     /// Unmanaged Char*.
     /// </summary>
-    struct LPCTSTR
+    partial struct LPCTSTR
     {
         public int mIdx;
         public string mStr;
