@@ -59,6 +59,10 @@ public class HtmlConvertTests
         Assert.Equal("utf-8", stCharset);
         Assert.Equal(65001, nCodePage);
 
+        string stKorean = ReadAsForm(Encoding.GetEncoding(51949).GetBytes(string.Format(stHtml, "euc-kr").Replace("Gr\u00fc\u00dfe", "\ud55c\uad6d\uc5b4")));
+        Assert.True(HtmlConvert.ExtractPlainText(stKorean, out stText, true, out stCharset, out nCodePage));
+        Assert.Equal("\ud55c\uad6d\uc5b4", stText.Trim());
+
         Assert.True(HtmlConvert.ExtractPlainText("<p>plain</p>", out stText, true, out stCharset, out nCodePage));
         Assert.Equal("", stCharset);
         Assert.Equal(1252, nCodePage);

@@ -209,7 +209,7 @@ namespace cyraTec
             new Map_Codepage("unicodefffe",1201),
             new Map_Codepage("windows-874",874),
             new Map_Codepage("shift_jis",932),
-            new Map_Codepage("iso-2022-jp",932),
+            new Map_Codepage("iso-2022-jp",50220),
             new Map_Codepage("gb2312",936),
             new Map_Codepage("ks_c_5601-1987",949),
             new Map_Codepage("big5",950),
@@ -236,7 +236,7 @@ namespace cyraTec
             new Map_Codepage("koi8-r",20866),
             new Map_Codepage("csiso2022jp",50221),
             new Map_Codepage("iso-2022-kr",50225),
-            new Map_Codepage("euc-kr",50225),
+            new Map_Codepage("euc-kr",51949),
             new Map_Codepage("euc-jp",51932),
             new Map_Codepage("euc-cn",51936),
             new Map_Codepage("hz-gb-2312",52936),
@@ -245,10 +245,10 @@ namespace cyraTec
 
         #region global members
 
-        static TAGS lastTag=TAGS.tgUnknown;
-        static bool bInTD=false;
-        static bool bInLI=false;
-        static bool bPre=false;
+        [ThreadStatic] static TAGS lastTag=TAGS.tgUnknown;
+        [ThreadStatic] static bool bInTD=false;
+        [ThreadStatic] static bool bInLI=false;
+        [ThreadStatic] static bool bPre=false;
 
         #endregion
 
@@ -767,7 +767,7 @@ namespace cyraTec
                     bParsed=Int32.TryParse(szText.Substring(2),System.Globalization.NumberStyles.HexNumber,NumberFormatInfo.CurrentInfo,out nValue);
                 else
                     bParsed=Int32.TryParse(szText.Substring(1),System.Globalization.NumberStyles.Integer,NumberFormatInfo.CurrentInfo,out nValue);
-                if(!bParsed || nValue<=0) // something went wrong
+                if(!bParsed || nValue<=0 || nValue>0xFFFF) // something went wrong, or it needs two chars
                     return '&';
 
                 // OK, it is a correct character-value. Skip the exact number of characters as we go.
@@ -827,6 +827,7 @@ namespace cyraTec
 
                 // find position of tag end for later checks.
                 nTagEnd=ci.IndexOf(stHtml,(char)'>',nMetaFound);
+                if(nTagEnd==-1) return "";
 
                 // Look whether this META-tag really is a Content-Type-info
                 nCSFound=ci.IndexOf(stHtml,"http-equiv",nMetaFound,CompareOptions.IgnoreCase);
