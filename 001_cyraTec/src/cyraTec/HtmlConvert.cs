@@ -422,7 +422,7 @@ namespace cyraTec
                 if(szTagStart.DeRef=='>') szTagLevel--;
                 if(szTagLevel==0) break;
                 if(nTextLen<szText.GetLength(0)-1)
-                    szText[nTextLen++]=(char)char.ToLower(szTagStart.DeRef);
+                    szText[nTextLen++]=char.ToLower(szTagStart.DeRef);
                 szTagStart++;
             }
             
@@ -748,7 +748,7 @@ namespace cyraTec
 
         private static char EntityToChar(ref LPCTSTR szStart,bool bASCII)
         {
-            int nText=szStart.mStr.IndexOf((char)';',szStart.mIdx+1)-szStart.mIdx;
+            int nText=szStart.mStr.IndexOf(';',szStart.mIdx+1)-szStart.mIdx;
             if(nText<2 || nText>9)
                 return '&';
             
@@ -826,7 +826,7 @@ namespace cyraTec
                     return "";
 
                 // find position of tag end for later checks.
-                nTagEnd=ci.IndexOf(stHtml,(char)'>',nMetaFound);
+                nTagEnd=ci.IndexOf(stHtml,'>',nMetaFound);
                 if(nTagEnd==-1) return "";
 
                 // Look whether this META-tag really is a Content-Type-info
