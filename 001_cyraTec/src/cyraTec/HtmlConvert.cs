@@ -415,12 +415,12 @@ namespace cyraTec
             }
 
             // Find end of Tag
-            int szTagLevel=1;
+            int nTagLevel=1;
             while(szTagStart.DeRef!=(char)0)
             {
-                if(szTagStart.DeRef=='<') szTagLevel++;
-                if(szTagStart.DeRef=='>') szTagLevel--;
-                if(szTagLevel==0) break;
+                if(szTagStart.DeRef=='<') nTagLevel++;
+                if(szTagStart.DeRef=='>') nTagLevel--;
+                if(nTagLevel==0) break;
                 if(nTextLen<szText.GetLength(0)-1)
                     szText[nTextLen++]=char.ToLower(szTagStart.DeRef);
                 szTagStart++;

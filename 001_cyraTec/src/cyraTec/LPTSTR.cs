@@ -12,7 +12,7 @@ namespace cyraTec
         // Current position inside the buffer.
         public int mIdx;
 
-        // String array maintops content
+        // Character buffer that holds the content
         public char[] mStr;
 
         // Constructor
